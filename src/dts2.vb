@@ -8,7 +8,12 @@ Public Class dts2
         If Not System.IO.File.Exists(main_dir & "key\" & "pwd.txt") Then
             subs.password = ""
             get_pass.ShowDialog()
-            subs.save_password()
+            If subs.password = "" OrElse subs.password.Length > 8 Then
+                MsgBox("Password has to be 1 to 8 characters, please start application again.")
+                subs.continue_status = False
+            Else
+                subs.save_password()
+            End If
         Else
             subs.check_pass()
         End If

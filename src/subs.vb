@@ -31,7 +31,7 @@ Public Class subs
             Dim dirname As New DirectoryInfo(subdir_name)
             cb.Items.Add(dirname.Name)
         Next
-        cb.SelectedIndex = 0
+        If cb.Items.Count > 0 Then cb.SelectedIndex = 0
     End Sub
     Sub load_listbox(ByVal subdir As String, ByRef cb As ListBox)
         'fills io box with defined directories
@@ -41,7 +41,7 @@ Public Class subs
             Dim dirname As New DirectoryInfo(subdir_name)
             cb.Items.Add(dirname.Name)
         Next
-        cb.SelectedIndex = 0
+        If cb.Items.Count > 0 Then cb.SelectedIndex = 0
     End Sub
     Sub load_combobox(ByVal subdir As String, ByRef cb As ComboBox, ByVal selitem As String)
         'fills io box with defined directories

@@ -62,5 +62,9 @@ Public Class RecordTests
         Forms.subs.load_listbox(dir, lb, "b")
         Assert.Equal("b", cb.SelectedItem)
         Assert.Equal("b", lb.SelectedItem)
+        Forms.subs.load_combobox(dir & "a/", cb)
+        Forms.subs.load_listbox(dir & "a/", lb)
+        Assert.Equal(-1, cb.SelectedIndex)
+        Assert.Equal(-1, lb.SelectedIndex)
     End Sub
 End Class

@@ -39,6 +39,17 @@ Public Class StartTests
     End Sub
 
     <Fact>
+    Public Sub FirstStartKeepsNoPasswordThatLaterStartsWouldRefuse()
+        For Each entry In {"", "abcdefghi"}
+            Dim start = Forms.dts2
+            start.main_dir = dir.Replace("/", "\")
+            Answer(New Queue(Of String)({entry}), AddressOf start.Show)
+            Assert.False(File.Exists(dir & "key/pwd.txt"))
+            Assert.True(start.IsDisposed)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub PasswordCheckPassesOnlyTheSavedPassword()
         Forms.subs.password = "abc123"
         Answer(New Queue(Of String), AddressOf Forms.subs.save_password)
