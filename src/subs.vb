@@ -102,7 +102,6 @@ Public Class subs
             Dim crypto As New CryptoStream(memory, decrypt_des.CreateDecryptor(Me.Key, Me.iv), System.Security.Cryptography.CryptoStreamMode.Read)
             Dim stream As New StreamReader(crypto)
             Dim to_plain_text As String = stream.ReadToEnd()
-            to_plain_text.ToString()
             stream.Close()
             Return to_plain_text
         Catch exc As Exception
@@ -117,8 +116,8 @@ Public Class subs
         Dim xmlRoot As XmlNode = xmlDoc.DocumentElement
         Dim i As Integer
         For i = 0 To xmlRoot.ChildNodes.Count - 1
-            obj_list(i) = SymmetricDecryption(xmlRoot.ChildNodes.Item(i).InnerText.ToString)
-            obj_list_as_stored(i) = xmlRoot.ChildNodes.Item(i).InnerText.ToString
+            obj_list(i) = SymmetricDecryption(xmlRoot.ChildNodes.Item(i).InnerText)
+            obj_list_as_stored(i) = xmlRoot.ChildNodes.Item(i).InnerText
         Next
     End Sub
     Sub check_pass()
