@@ -78,7 +78,6 @@ Public Class subs
     End Sub
     Function SymmetricEncryption(ByVal str As String) As String
         Try
-            Dim strEncyypted As String
             Dim memory As MemoryStream
             Dim encrypt_des As New DESCryptoServiceProvider
             memory = New MemoryStream
@@ -87,8 +86,7 @@ Public Class subs
             stream.Write(str)
             stream.Close()
             crypto.Close()
-            strEncyypted = Convert.ToBase64String(memory.ToArray)
-            Return strEncyypted
+            Return Convert.ToBase64String(memory.ToArray)
         Catch exc As Exception
             Console.WriteLine(exc.ToString())
             Return String.Empty
